@@ -69,18 +69,18 @@ Public Class Res
 		''' </summary>
 		WordError
 		FoldernamePlugins
-		ErrFileNotFound
-		ErrNoACTInstallationFolder
-		ErrNoACTPluginFolder
+		ErrFileIsNotExisting
+		ErrACTApplicationIsNotInstalled
+		ErrFolderIsNotExisting
 		ErrACTApplicationIsRunning
-		ErrCopyPluginFile
-		ErrRemovePluginFile
-		MsgFileAlreadyRemoved
+		ErrPluginNotCopied
+		ErrPluginNotRemoved
+		MsgFileIsNotExisting
 		MsgPressEnter
-		MsgFileInstalled
+		MsgPluginInstalled
 		MsgInstallingPlugin
 		MsgRemovingPlugin
-		MsgFileRemoved
+		MsgPluginRemoved
 	End Enum
 
 	'Verwendung: m_Res.GetIcon(Res.enmResIcon.KeyRes)
