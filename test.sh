@@ -8,8 +8,10 @@ packages=$(dotnet nuget locals global-packages --list | sed 's/^global-packages:
 log=$(mktemp)
 status=0
 xvfb-run -a mono "$packages/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" \
-    001_AxAxTable/tests/bin/Debug/net48/AxAxTable.Tests.dll | tee "$log" || status=$?
-# The last "Total:" line is the grand total.
-grep 'Total:' "$log" | tail -1 | tr -dc '0-9,\n' | awk -F, '{ print $1 - $2 - $3 - $4 " passed, " $2 + $3 " failed" }'
+    001_AxAxTable/tests/bin/Debug/net48/AxAxTable.Tests.dll \
+    002_ACTPluginInstaller/tests/bin/Debug/net48/ACTPluginInstaller.Tests.dll | tee "$log" || status=$?
+# The last line with a total (the grand total where there are several) counts.
+awk '/Total:|TOTAL:/ { sub(/.*(Total|TOTAL):/, ""); gsub(/[^0-9 ]/, " "); split($0, n, " ") }
+    END { print n[1] - n[2] - n[3] - n[4] " passed, " n[2] + n[3] " failed" }' "$log"
 rm -f "$log"
 exit $status

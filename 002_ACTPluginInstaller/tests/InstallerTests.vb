@@ -1,0 +1,198 @@
+''' <summary>
+''' Runs the built ACTPluginInstaller.exe under mono (MONO_IOMAP=all) as a user does, against the
+''' ACT! stand-in act9.exe in a temporary folder that also holds the registry and application data.
+''' </summary>
+Public Class InstallerTests
+    Implements IDisposable
+
+    Private ReadOnly m_Root As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+    Private ReadOnly m_Tool As String = Path.Combine(m_Root, "tool")
+    Private ReadOnly m_Act As String = Path.Combine(m_Root, "act")
+    Private ReadOnly m_Plugins As String = Path.Combine(m_Act, "Plugins")
+    Private ReadOnly m_User As String = Path.Combine(m_Root, "config", "ACT", "ACT For Windows 9")
+    Private ReadOnly m_Preferences As String = Path.Combine(m_User, "Preferences")
+    Private m_ActProcess As Process
+    Private m_Output As String
+
+    Public Sub New()
+        Dim built As String = Path.GetDirectoryName(New Uri(GetType(InstallerTests).Assembly.CodeBase).LocalPath)
+        Directory.CreateDirectory(m_Tool)
+        Directory.CreateDirectory(m_Act)
+        File.Copy(Path.Combine(built, "ACTPluginInstaller.exe"), Path.Combine(m_Tool, "ACTPluginInstaller.exe"))
+        File.Copy(Path.Combine(built, "System.Management.dll"), Path.Combine(m_Tool, "System.Management.dll"))
+        File.Copy(Path.Combine(built, "act9.exe"), Path.Combine(m_Act, "act9.exe"))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each processId As Integer In ActProcessIds()
+            Process.GetProcessById(processId).Kill()
+        Next
+        Directory.Delete(m_Root, True)
+    End Sub
+
+    Private Function StartInfo(ByVal program As String, ByVal arguments As String) As ProcessStartInfo
+        Dim info As New ProcessStartInfo("mono", """" & program & """ " & arguments)
+        info.UseShellExecute = False
+        info.RedirectStandardInput = True
+        info.RedirectStandardOutput = True
+        info.EnvironmentVariables("MONO_IOMAP") = "all"
+        info.EnvironmentVariables("MONO_REGISTRY_PATH") = Path.Combine(m_Root, "registry")
+        info.EnvironmentVariables("XDG_CONFIG_HOME") = Path.Combine(m_Root, "config")
+        Return info
+    End Function
+
+    ''' <summary>Starts the ACT! stand-in and waits until it has registered its install.</summary>
+    Private Sub StartAct()
+        m_ActProcess = Process.Start(StartInfo(Path.Combine(m_Act, "act9.exe"), ""))
+        Dim waited As Integer = 0
+        Do Until Directory.Exists(m_Preferences) OrElse waited > 30000
+            Threading.Thread.Sleep(100)
+            waited += 100
+        Loop
+        Threading.Thread.Sleep(500)
+    End Sub
+
+    ''' <summary>ACT! installed, as after it ran once, and not running.</summary>
+    Private Sub InstallAct()
+        StartAct()
+        m_ActProcess.Kill()
+        m_ActProcess.WaitForExit()
+    End Sub
+
+    ''' <summary>The stand-ins of this test's install that run, found by their command line.</summary>
+    Private Function ActProcessIds() As List(Of Integer)
+        Dim result As New List(Of Integer)
+        For Each folder As String In Directory.GetDirectories("/proc")
+            Try
+                If File.ReadAllText(folder & "/cmdline").Contains(m_Act) Then result.Add(CInt(Path.GetFileName(folder)))
+            Catch ex As Exception
+            End Try
+        Next
+        Return result
+    End Function
+
+    Private Function StartInstaller(ByVal ParamArray args() As String) As Process
+        Return Process.Start(StartInfo(Path.Combine(m_Tool, "ACTPluginInstaller.exe"), String.Join(" ", args)))
+    End Function
+
+    Private Function Finish(ByVal installer As Process) As Integer
+        installer.StandardInput.WriteLine()
+        m_Output &= installer.StandardOutput.ReadToEnd()
+        installer.WaitForExit()
+        Return installer.ExitCode
+    End Function
+
+    Private Function Run(ByVal ParamArray args() As String) As Integer
+        m_Output = ""
+        Return Finish(StartInstaller(args))
+    End Function
+
+    ''' <summary>Reads the installer's output up to its prompt for Enter.</summary>
+    Private Sub ReadUntilPrompt(ByVal installer As Process)
+        Dim line As String
+        Do
+            line = installer.StandardOutput.ReadLine()
+            Assert.NotNull(line)
+            m_Output &= line & vbLf
+        Loop Until line.EndsWith("Enter-Taste...")
+    End Sub
+
+    <Fact>
+    Public Sub NoArgumentsPrintsUsageAndWaitsForEnter()
+        Dim installer As Process = StartInstaller()
+        ReadUntilPrompt(installer)
+        Assert.Contains("/I : Install Plugin", m_Output)
+        Assert.False(installer.WaitForExit(1000))
+
+        Assert.Equal(0, Finish(installer))
+    End Sub
+
+    <Fact>
+    Public Sub InstallCopiesPluginFromToolFolderAndClearsDependencyCache()
+        InstallAct()
+        File.WriteAllText(Path.Combine(m_Tool, "Plugin.dll"), "new")
+        File.WriteAllText(Path.Combine(m_Plugins, "Plugin.dll"), "old")
+        File.WriteAllText(Path.Combine(m_Plugins, "DependentDlls.xml"), "")
+        File.WriteAllText(Path.Combine(m_User, "DependentDlls.xml"), "")
+
+        Assert.Equal(0, Run("/I", "Plugin.dll"))
+        Assert.Contains("'Plugin.dll' wurde im Ordner", m_Output)
+        Assert.Equal("new", File.ReadAllText(Path.Combine(m_Plugins, "Plugin.dll")))
+        Assert.False(File.Exists(Path.Combine(m_Plugins, "DependentDlls.xml")))
+        Assert.False(File.Exists(Path.Combine(m_User, "DependentDlls.xml")))
+    End Sub
+
+    <Fact>
+    Public Sub RemoveDeletesPluginAndClearsDependencyCacheThenReportsItAbsent()
+        InstallAct()
+        File.WriteAllText(Path.Combine(m_Plugins, "Plugin.dll"), "")
+        File.WriteAllText(Path.Combine(m_Plugins, "DependentDlls.xml"), "")
+        File.WriteAllText(Path.Combine(m_User, "DependentDlls.xml"), "")
+
+        Assert.Equal(0, Run("/R", "Plugin.dll"))
+        Assert.Contains("'Plugin.dll' wurde aus dem Ordner", m_Output)
+        Assert.False(File.Exists(Path.Combine(m_Plugins, "Plugin.dll")))
+        Assert.False(File.Exists(Path.Combine(m_Plugins, "DependentDlls.xml")))
+        Assert.False(File.Exists(Path.Combine(m_User, "DependentDlls.xml")))
+
+        Assert.Equal(0, Run("/R", "Plugin.dll"))
+        Assert.Contains("'Plugin.dll' ist im Ordner", m_Output)
+    End Sub
+
+    <Fact>
+    Public Sub InstallRefusesMissingFile()
+        InstallAct()
+
+        Assert.Equal(1, Run("/I", "Missing.dll"))
+        Assert.Contains("Missing.dll' existiert nicht", m_Output)
+    End Sub
+
+    <Fact>
+    Public Sub InstallAndRemoveRefuseWithoutACTInstalled()
+        File.WriteAllText(Path.Combine(m_Tool, "Plugin.dll"), "")
+
+        Assert.Equal(1, Run("/I", "Plugin.dll"))
+        Assert.Contains("ACT! ist nicht installiert", m_Output)
+        Assert.Equal(1, Run("/R", "Plugin.dll"))
+        Assert.Contains("ACT! ist nicht installiert", m_Output)
+    End Sub
+
+    <Fact>
+    Public Sub InstallAndRemoveRefuseWithoutPluginsFolder()
+        InstallAct()
+        Directory.Delete(m_Plugins)
+        File.WriteAllText(Path.Combine(m_Tool, "Plugin.dll"), "")
+
+        Assert.Equal(1, Run("/I", "Plugin.dll"))
+        Assert.Contains("existiert nicht", m_Output)
+        Assert.Equal(1, Run("/R", "Plugin.dll"))
+        Assert.Contains("existiert nicht", m_Output)
+    End Sub
+
+    <Fact>
+    Public Sub InstallAndRemoveRefuseWhileACTRuns()
+        StartAct()
+        File.WriteAllText(Path.Combine(m_Tool, "Plugin.dll"), "")
+        File.WriteAllText(Path.Combine(m_Plugins, "Old.dll"), "")
+
+        Assert.Equal(1, Run("/I", "Plugin.dll"))
+        Assert.Contains("ACT! ist gestartet", m_Output)
+        Assert.False(File.Exists(Path.Combine(m_Plugins, "Plugin.dll")))
+        Assert.Equal(1, Run("/R", "Old.dll"))
+        Assert.Contains("ACT! ist gestartet", m_Output)
+        Assert.True(File.Exists(Path.Combine(m_Plugins, "Old.dll")))
+    End Sub
+
+    <Fact>
+    Public Sub InstallReportsFailedCopy()
+        InstallAct()
+        File.WriteAllText(Path.Combine(m_Tool, "Plugin.dll"), "")
+        ' Mono copies onto a folder into it, so the folder holds a folder of the same name.
+        Directory.CreateDirectory(Path.Combine(m_Plugins, "Plugin.dll", "Plugin.dll"))
+        File.WriteAllText(Path.Combine(m_Plugins, "DependentDlls.xml"), "")
+
+        Assert.Equal(1, Run("/I", "Plugin.dll"))
+        Assert.Contains("konnte nicht in den Ordner", m_Output)
+        Assert.True(File.Exists(Path.Combine(m_Plugins, "DependentDlls.xml")))
+    End Sub
+End Class
