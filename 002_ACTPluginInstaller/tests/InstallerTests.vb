@@ -195,4 +195,45 @@ Public Class InstallerTests
         Assert.Contains("konnte nicht in den Ordner", m_Output)
         Assert.True(File.Exists(Path.Combine(m_Plugins, "DependentDlls.xml")))
     End Sub
+
+    <Fact>
+    Public Sub ACTRunsAnswersByExitCode()
+        Assert.Equal(1, Run("/ACTRuns"))
+        Assert.Contains("ACT! ist nicht gestartet", m_Output)
+
+        StartAct()
+        Assert.Equal(0, Run("/ACTRuns"))
+        Assert.Contains("ACT! ist gestartet", m_Output)
+    End Sub
+
+    <Fact>
+    Public Sub StartEnglishRestartsACTWithoutGermanResourcesThenWithThem()
+        StartAct()
+        Dim german As String = Path.Combine(m_Act, "de-DE")
+        Dim disabled As String = Path.Combine(m_Act, "deaktivert de-DE")
+        Dim navbar As String = Path.Combine(m_Preferences, "Preferences_EXPLORER_NAVBAR_1.xml")
+        Dim other As String = Path.Combine(m_Preferences, "Preferences_OTHER.xml")
+        Directory.CreateDirectory(german)
+        File.WriteAllText(navbar, "")
+        File.WriteAllText(other, "")
+
+        Dim installer As Process = StartInstaller("/StartEnglish")
+        ReadUntilPrompt(installer)
+        Assert.True(m_ActProcess.HasExited)
+        Assert.NotEmpty(ActProcessIds())
+        Assert.False(Directory.Exists(german))
+        Assert.True(Directory.Exists(disabled))
+        Assert.False(File.Exists(navbar))
+        Assert.True(File.Exists(other))
+        File.WriteAllText(navbar, "")
+
+        ' The ACT! it starts again holds the installer's output open, so that isn't read to its end.
+        installer.StandardInput.WriteLine()
+        Assert.True(installer.WaitForExit(60000))
+        Assert.Equal(0, installer.ExitCode)
+        Assert.True(Directory.Exists(german))
+        Assert.False(Directory.Exists(disabled))
+        Assert.False(File.Exists(navbar))
+        Assert.NotEmpty(ActProcessIds())
+    End Sub
 End Class
