@@ -147,40 +147,36 @@ Public Class InstallerTests
         Assert.Contains("Missing.dll' existiert nicht", m_Output)
     End Sub
 
-    <Fact>
-    Public Sub InstallAndRemoveRefuseWithoutACTInstalled()
-        File.WriteAllText(Path.Combine(m_Tool, "Plugin.dll"), "")
+    ''' <summary>/I and /R of Plugin.dll (there in the tool's and the Plugins folder) both end in exit code 1 with the message.</summary>
+    Private Sub AssertInstallAndRemoveRefuse(ByVal message As String)
+        File.WriteAllText(Path.Combine(m_Tool, "Plugin.dll"), "new")
+        If Directory.Exists(m_Plugins) Then File.WriteAllText(Path.Combine(m_Plugins, "Plugin.dll"), "old")
 
         Assert.Equal(1, Run("/I", "Plugin.dll"))
-        Assert.Contains("ACT! ist nicht installiert", m_Output)
+        Assert.Contains(message, m_Output)
         Assert.Equal(1, Run("/R", "Plugin.dll"))
-        Assert.Contains("ACT! ist nicht installiert", m_Output)
+        Assert.Contains(message, m_Output)
+    End Sub
+
+    <Fact>
+    Public Sub InstallAndRemoveRefuseWithoutACTInstalled()
+        AssertInstallAndRemoveRefuse("ACT! ist nicht installiert")
     End Sub
 
     <Fact>
     Public Sub InstallAndRemoveRefuseWithoutPluginsFolder()
         InstallAct()
         Directory.Delete(m_Plugins)
-        File.WriteAllText(Path.Combine(m_Tool, "Plugin.dll"), "")
 
-        Assert.Equal(1, Run("/I", "Plugin.dll"))
-        Assert.Contains("existiert nicht", m_Output)
-        Assert.Equal(1, Run("/R", "Plugin.dll"))
-        Assert.Contains("existiert nicht", m_Output)
+        AssertInstallAndRemoveRefuse("existiert nicht")
     End Sub
 
     <Fact>
     Public Sub InstallAndRemoveRefuseWhileACTRuns()
         StartAct()
-        File.WriteAllText(Path.Combine(m_Tool, "Plugin.dll"), "")
-        File.WriteAllText(Path.Combine(m_Plugins, "Old.dll"), "")
 
-        Assert.Equal(1, Run("/I", "Plugin.dll"))
-        Assert.Contains("ACT! ist gestartet", m_Output)
-        Assert.False(File.Exists(Path.Combine(m_Plugins, "Plugin.dll")))
-        Assert.Equal(1, Run("/R", "Old.dll"))
-        Assert.Contains("ACT! ist gestartet", m_Output)
-        Assert.True(File.Exists(Path.Combine(m_Plugins, "Old.dll")))
+        AssertInstallAndRemoveRefuse("ACT! ist gestartet")
+        Assert.Equal("old", File.ReadAllText(Path.Combine(m_Plugins, "Plugin.dll")))
     End Sub
 
     <Fact>
