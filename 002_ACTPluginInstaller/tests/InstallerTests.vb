@@ -89,12 +89,13 @@ Public Class InstallerTests
 
     ''' <summary>Reads the installer's output up to its prompt for Enter.</summary>
     Private Sub ReadUntilPrompt(ByVal installer As Process)
-        Dim line As String
+        Dim line As Threading.Tasks.Task(Of String)
         Do
-            line = installer.StandardOutput.ReadLine()
-            Assert.NotNull(line)
-            m_Output &= line & vbLf
-        Loop Until line.EndsWith("Enter-Taste...")
+            ' An ACT! that the installer started holds its output open after it ends.
+            line = installer.StandardOutput.ReadLineAsync()
+            Assert.True(line.Wait(30000) AndAlso line.Result IsNot Nothing, "No prompt in: " & m_Output)
+            m_Output &= line.Result & vbLf
+        Loop Until line.Result.EndsWith("Enter-Taste...")
     End Sub
 
     <Fact>
