@@ -224,6 +224,7 @@ Module Module1
 
             If Not m_ACTApp.IsRunning Then
                 DumpError("Es konnte ACT! nicht gestartet werden.")
+                If System.IO.Directory.Exists(sACTDeutschFolderDisabled) Then System.IO.Directory.Move(sACTDeutschFolderDisabled, sACTDeutschFolder)
                 Return 1
             End If
 
@@ -246,6 +247,7 @@ Module Module1
                 Application.DoEvents()
                 If m_ACTApp.IsRunning Then
                     DumpError("Es konnte ACT! nicht beendet werden.")
+                    If System.IO.Directory.Exists(sACTDeutschFolderDisabled) Then System.IO.Directory.Move(sACTDeutschFolderDisabled, sACTDeutschFolder)
                     Return 1
                 End If
             End If

@@ -233,4 +233,22 @@ Public Class InstallerTests
         Assert.False(File.Exists(navbar))
         Assert.NotEmpty(ActProcessIds())
     End Sub
+
+    <Fact>
+    Public Sub StartEnglishRestoresGermanResourcesWhenACTDoesNotComeUp()
+        InstallAct()
+        Dim german As String = Path.Combine(m_Act, "de-DE")
+        Directory.CreateDirectory(german)
+
+        Dim installer As Process = StartInstaller("/StartEnglish")
+        ' Every ACT! that it starts ends at once.
+        Do Until installer.WaitForExit(100)
+            For Each processId As Integer In ActProcessIds()
+                Process.GetProcessById(processId).Kill()
+            Next
+        Loop
+        Assert.Equal(1, installer.ExitCode)
+        Assert.Contains("nicht gestartet", installer.StandardOutput.ReadToEnd())
+        Assert.True(Directory.Exists(german))
+    End Sub
 End Class
