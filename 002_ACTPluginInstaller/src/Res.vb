@@ -35,8 +35,8 @@ Public Class Res
 		End Try
 	End Function
 
-	Public Function GetBitmap(ByVal ResIcon As Res.enmResIcon) As System.Drawing.Bitmap
-		Dim KeyRes As String = ResIcon.ToString
+	Public Function GetBitmap(ByVal ResBitmap As Res.enmResBitmap) As System.Drawing.Bitmap
+		Dim KeyRes As String = ResBitmap.ToString
 		Try
 			GetBitmap = CType(m_ResMan.GetObject(KeyRes), System.Drawing.Bitmap)
 		Catch Ex As Exception
