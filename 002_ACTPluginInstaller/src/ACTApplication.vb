@@ -138,6 +138,7 @@ Public Class ACTApplication
         End If
 
         sFolder = GetFolder(FolderType.User)
+        If sFolder.Length = 0 Then Exit Sub
         sFile = String.Format("{0}\{1}", sFolder, m_cACTPluginsDependencyFileName)
 
         If System.IO.File.Exists(sFile) Then
