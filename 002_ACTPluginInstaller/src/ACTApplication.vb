@@ -168,6 +168,7 @@ Public Class ACTApplication
         iResult = SetForegroundWindow(ACTWindowsHandle)
         If iResult = 0 Then
         End If
+        ACTProcess.Dispose()
     End Sub
 
     ''' <summary>
@@ -180,6 +181,7 @@ Public Class ACTApplication
         If ACTProcess Is Nothing Then Exit Sub
 
         Call ACTProcess.CloseMainWindow()
+        ACTProcess.Dispose()
     End Sub
 
     Public Sub Start()
