@@ -24,9 +24,7 @@ Public Class InstallerTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        For Each processId As Integer In ActProcessIds()
-            Process.GetProcessById(processId).Kill()
-        Next
+        KillActProcesses()
         Directory.Delete(m_Root, True)
     End Sub
 
@@ -70,6 +68,12 @@ Public Class InstallerTests
         Next
         Return result
     End Function
+
+    Private Sub KillActProcesses()
+        For Each processId As Integer In ActProcessIds()
+            Process.GetProcessById(processId).Kill()
+        Next
+    End Sub
 
     Private Function StartInstaller(ByVal ParamArray args() As String) As Process
         Return Process.Start(StartInfo(Path.Combine(m_Tool, "ACTPluginInstaller.exe"), String.Join(" ", args)))
@@ -243,9 +247,7 @@ Public Class InstallerTests
         Dim installer As Process = StartInstaller("/StartEnglish")
         ' Every ACT! that it starts ends at once.
         Do Until installer.WaitForExit(100)
-            For Each processId As Integer In ActProcessIds()
-                Process.GetProcessById(processId).Kill()
-            Next
+            KillActProcesses()
         Loop
         Assert.Equal(1, installer.ExitCode)
         Assert.Contains("nicht gestartet", installer.StandardOutput.ReadToEnd())
