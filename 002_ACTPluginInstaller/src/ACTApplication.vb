@@ -28,7 +28,7 @@ Public Class ACTApplication
     ''' WQL LIKE condition: "act[789].exe" covers act7.exe, act8.exe and act9.exe, so together with
     ''' the other two terms it matches every name in m_aACTExeFiles.
     ''' </summary>
-    Private m_cACTProccessQueryCondition As String = "Name like ""act[789].exe"" or Name like ""act.exe"" or Name like ""actsage.exe"""
+    Private m_cACTProcessQueryCondition As String = "Name like ""act[789].exe"" or Name like ""act.exe"" or Name like ""actsage.exe"""
     Private m_cACTRegistryKeyInstallFolder As String = "SOFTWARE\ACT\Install"
     Private m_cACTRegistryValueInstallFolder As String = "InstallPath"
     Private m_cACTSubFolderPlugin As String = "\Plugins"
@@ -109,7 +109,7 @@ Public Class ACTApplication
     End Function
 
     ''' <summary>
-    ''' Counts only instances owned by the current Windows user (see GetProcesssID).
+    ''' Counts only instances owned by the current Windows user (see GetProcessID).
     ''' </summary>
     Public Function IsRunning() As Boolean
         Return GetACTProcessID() <> 0
@@ -362,7 +362,7 @@ ERR_GetACTPath:
     ''' Current Windows user name, so on a shared machine other users' sessions are ignored.
     ''' </summary>
     Private Function GetACTProcessID() As Integer
-        Return GetProcesssID(m_cACTProccessQueryCondition, System.Environment.UserName)
+        Return GetProcessID(m_cACTProcessQueryCondition, System.Environment.UserName)
     End Function
 
     ''' <summary>
@@ -433,7 +433,7 @@ ERR_GetACTPath:
     ''' Returns the ProcessId of the first matching process whose owner equals UserName
     ''' (case-insensitive, domain not compared), or 0 if none.
     ''' </summary>
-    Private Function GetProcesssID(ByVal sWhereClause As String, ByVal UserName As String) As Integer
+    Private Function GetProcessID(ByVal sWhereClause As String, ByVal UserName As String) As Integer
         Dim MngObjOwner(2) As String
         Dim sWMIQueryString As String = "select * from Win32_Process where {0}"
         Dim MngObjCollection As System.Management.ManagementObjectCollection
@@ -461,6 +461,6 @@ ERR_GetACTPath:
     End Function
 
     Private Function ProcessExist(ByVal sWhereClause As String, ByVal UserName As String) As Boolean
-        Return GetProcesssID(sWhereClause, UserName) <> 0
+        Return GetProcessID(sWhereClause, UserName) <> 0
     End Function
 End Class
