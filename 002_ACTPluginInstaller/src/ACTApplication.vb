@@ -215,7 +215,7 @@ Public Class ACTApplication
                 Call MngObj.InvokeMethod("GetOwner", MngObjOwner)
             Catch ex As Exception
                 sErrorText = "GetOwner:" & vbCrLf & ex.ToString
-                GoTo ERR_GetACTPath
+                GoTo ERR_GetProcessList
             End Try
 
             If MngObjOwner(0) Is Nothing Then MngObjOwner(0) = ""
@@ -262,7 +262,7 @@ Public Class ACTApplication
         GetProcessList = result
         Exit Function
 
-ERR_GetACTPath:
+ERR_GetProcessList:
         GetProcessList = sErrorText
     End Function
 
@@ -372,7 +372,7 @@ ERR_GetACTPath:
     Private Function GetACTProcess() As System.Diagnostics.Process
         Dim ACTProcessID As Integer = GetACTProcessID()
         Dim ACTProcess As System.Diagnostics.Process
-        Dim sErrorText As String
+        Dim sProcessName As String
 
         If ACTProcessID = 0 Then Return Nothing
 
@@ -392,7 +392,7 @@ ERR_GetACTPath:
         ' message suggests adding the user to the performance monitor users group on a terminal
         ' server.
         Try
-            sErrorText = ACTProcess.ProcessName
+            sProcessName = ACTProcess.ProcessName
         Catch ex As Exception
             MsgBox(String.Format("Fehler beim Zugriff auf den ACT!-Prozess mit der ID {0}.", ACTProcessID) & vbCrLf & ex.Message & vbCrLf & vbCrLf _
                    & String.Format("Auf einem Terminal-Server kann es helfen, den Windows-Benutzer '{0}' der Windows-Benutzergruppe 'Systemmonitorbenutzer' hinzuzufügen.", System.Environment.UserName), MsgBoxStyle.Information)
