@@ -153,7 +153,6 @@ Public Class ACTApplication
     Public Sub BringToFront()
         Dim ACTProcess As System.Diagnostics.Process = GetACTProcess()
         Dim ACTWindowsHandle As IntPtr
-        Dim iResult As Integer
 
         If ACTProcess Is Nothing Then Exit Sub
 
@@ -161,13 +160,9 @@ Public Class ACTApplication
         ' A minimized window is restored first; SetForegroundWindow alone does not un-minimize it.
         ' Return values are not acted on.
         If IsIconic(ACTWindowsHandle) <> 0 Then
-            iResult = OpenIcon(ACTWindowsHandle)
-            If iResult = 0 Then
-            End If
+            OpenIcon(ACTWindowsHandle)
         End If
-        iResult = SetForegroundWindow(ACTWindowsHandle)
-        If iResult = 0 Then
-        End If
+        SetForegroundWindow(ACTWindowsHandle)
         ACTProcess.Dispose()
     End Sub
 
@@ -273,13 +268,11 @@ ERR_GetProcessList:
     ''' </summary>
     Private Function GetInstallationFolder() As String
         Dim regKey As Microsoft.Win32.RegistryKey
-        Dim sRegistryKey As String = m_cACTRegistryKeyInstallFolder
-        Dim sRegistryValueInstallFolder As String = m_cACTRegistryValueInstallFolder
         Dim sInstallationFolder As String
 
-        regKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(sRegistryKey)
+        regKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(m_cACTRegistryKeyInstallFolder)
         If Not regKey Is Nothing Then
-            sInstallationFolder = CStr(regKey.GetValue(sRegistryValueInstallFolder, ""))
+            sInstallationFolder = CStr(regKey.GetValue(m_cACTRegistryValueInstallFolder, ""))
             If sInstallationFolder.Length > 0 AndAlso sInstallationFolder.Substring(sInstallationFolder.Length - 1) = "\" Then
                 sInstallationFolder = sInstallationFolder.Substring(0, sInstallationFolder.Length - 1)
             End If

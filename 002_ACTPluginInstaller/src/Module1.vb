@@ -23,7 +23,7 @@ Module Module1
     Public Function Main(ByVal Args() As String) As Integer
         m_Res = New Res("ACTPluginInstaller.ACTPluginInstaller")
 
-        Dim iArgs As Integer = CType(Args.Length, Integer)
+        Dim iArgs As Integer = Args.Length
 
         DumpTitle()
 
@@ -315,7 +315,7 @@ Module Module1
     ''' </summary>
     Private Function GetBooleanOption(ByVal Args() As String, ByVal OptionChar As String) As Boolean
         Dim iIn As Integer
-        Dim iArgs As Integer = CType(Args.Length, Integer)
+        Dim iArgs As Integer = Args.Length
 
         For iIn = 0 To iArgs - 1
             If (Args(iIn).IndexOf(cOptionMarker) = 0) AndAlso _
@@ -334,9 +334,8 @@ Module Module1
     ''' </summary>
     Private Function GetStringOption(ByVal Args() As String, ByVal OptionChar As String) As String
         Dim iIn As Integer
-        Dim iArgs As Integer = CType(Args.Length, Integer)
+        Dim iArgs As Integer = Args.Length
         Dim sChar As String
-        Dim sFollowingOpt As String
 
         For iIn = 0 To iArgs - 1
             If (Args(iIn).IndexOf(cOptionMarker) = 0) AndAlso _
@@ -344,8 +343,7 @@ Module Module1
                 sChar = Args(iIn).Chars(1)
                 If sChar.ToLower = OptionChar.ToLower Then
                     If iIn < iArgs - 1 Then
-                        sFollowingOpt = Args(iIn + 1)
-                        Return sFollowingOpt
+                        Return Args(iIn + 1)
                     End If
                 End If
             End If
